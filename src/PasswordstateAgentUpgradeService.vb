@@ -36,7 +36,7 @@ Public Class PasswordstateAgentUpgradeService
         Try
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
-            GlobalSettings.AgentFolder = System.Reflection.Assembly.GetEntryAssembly().Location.ToString().Replace("\PasswordstateAgentUpgradeService.exe", "")
+            GlobalSettings.AgentFolder = Path.GetDirectoryName(System.Reflection.Assembly.GetEntryAssembly().Location)
 
             Common.AddLogging("AgentUpdate", "Passwordstate Agent Update Service Started")
 
@@ -187,7 +187,7 @@ Public Class PasswordstateAgentUpgradeService
         client.Timeout = 3600000 ' 1 hour in milliseconds
 
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-        Dim url As String = "https://www.updates.example/getagentupgradefile.aspx"
+        Dim url As String = Configuration.ConfigurationManager.AppSettings("UpgradeFileUrl")
 
         client.DownloadFile(url, AgentUpgradeDestinationFile)
 
