@@ -70,7 +70,7 @@ Public Class ServiceTests
         Dim Site As New HttpListener()
         Site.Prefixes.Add("http://127.0.0.1:8765/")
         Site.Start()
-        Dim Serving = Threading.Tasks.Task.Run(
+        Threading.Tasks.Task.Run(
             Sub()
                 Dim Context As HttpListenerContext = Site.GetContext()
                 StatesDuringDownload = ServiceState(GatewayService) & " " & ServiceState(AgentService)
