@@ -38,7 +38,7 @@ Namespace Passwordstate
             ControlWindowService("start", ServiceName, False)
         End Sub
 
-        ' Runs "net start|stop" for the service, which waits for it; on failure logs why and skips the later upgrade steps, unless told to pass silently
+        ' Runs "net start|stop" for the service, which waits for it; on failure logs why and skips the upgrade's later steps but the services' restart, unless told to pass silently
         Private Shared Sub ControlWindowService(ByVal Action As String, ByVal ServiceName As String, ByVal ReportFailure As Boolean)
             Dim Reason As String
             Try

@@ -127,17 +127,13 @@ Public Class PasswordstateAgentUpgradeService
 
 
                     ' Step 6 - Starting Gateway Service
-                    If GlobalSettings.UpgradeOkayToProccess Then
-                        Common.AddLogging("AgentUpdate", "Upgrade Step 6 - Starting Passwordstate-Gateway Service.")
-                        Common.StartWindowServiceNoException("Passwordstate-Gateway")
-                    End If
+                    Common.AddLogging("AgentUpdate", "Upgrade Step 6 - Starting Passwordstate-Gateway Service.")
+                    Common.StartWindowServiceNoException("Passwordstate-Gateway")
 
 
                     ' Step 7 - Starting Agent Service
-                    If GlobalSettings.UpgradeOkayToProccess Then
-                        Common.AddLogging("AgentUpdate", "Upgrade Step 7 - Starting Passwordstate Agent Service.")
-                        Common.StartWindowService("Passwordstate Agent Service")
-                    End If
+                    Common.AddLogging("AgentUpdate", "Upgrade Step 7 - Starting Passwordstate Agent Service.")
+                    Common.StartWindowService("Passwordstate Agent Service")
 
 
                     ' Step 8 - Marking the upgrade as complete
@@ -151,13 +147,16 @@ Public Class PasswordstateAgentUpgradeService
                     Common.AddLogging("AgentUpdate", "No upgrade of Agent is required at this time.")
                 End If
 
+                GlobalSettings.UpgradeInProgress = False
             End If
-            GlobalSettings.UpgradeInProgress = False
 
         Catch ex As Exception
+            If GlobalSettings.UpgradeInProgress Then
+                Common.StartWindowServiceNoException("Passwordstate-Gateway")
+                Common.StartWindowService("Passwordstate Agent Service")
+            End If
             GlobalSettings.UpgradeInProgress = False
             GlobalSettings.UpgradeOkayToProccess = False
-            SetUpgradeCompleteinDB()
             Common.AddLogging("AgentUpdate", "An error has occurred executing the call 'UpgradeCheckTimer_Elapsed' - " & ex.Message & "&stacktrace=" & ex.StackTrace)
 
             EventLog.WriteEntry("An error has occurred executing the call 'UpgradeCheckTimer_Elapsed' - " & ex.Message & "&stacktrace=" & ex.StackTrace, EventLogEntryType.Error)

@@ -31,6 +31,7 @@ Public Class ServiceTests
         File.WriteAllText(Path.Combine(Services, GatewayService), "running")
         Environment.SetEnvironmentVariable("NET_SERVICES_DIR", Services)
         GlobalSettings.AgentFolder = Agent
+        GlobalSettings.UpgradeInProgress = False
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -98,24 +99,36 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub FailedDownloadLogsErrorAndClearsFlag()
+    Public Sub FailedDownloadLogsErrorRestartsServicesAndKeepsFlag()
         SetUpgradeRequired(1)
         RunCheck()
         Dim Log As String = ReadLog()
         Assert.Contains("An error has occurred executing the call 'UpgradeCheckTimer_Elapsed'", Log)
         Assert.DoesNotContain("Upgrade Step 4", Log)
-        Assert.Equal(0L, UpgradeRequired())
+        Assert.Equal("running", ServiceState(GatewayService))
+        Assert.Equal("running", ServiceState(AgentService))
+        Assert.Equal(1L, UpgradeRequired())
     End Sub
 
     <Fact>
-    Public Sub AgentServiceThatCannotStopSkipsLaterSteps()
-        File.Delete(Path.Combine(Services, AgentService))
+    Public Sub ChecksWhileAnUpgradeRunsStartNoOtherUpgrade()
+        GlobalSettings.UpgradeInProgress = True
+        SetUpgradeRequired(1)
+        RunCheck()
+        RunCheck()
+        Assert.False(File.Exists(Path.Combine(Agent, "AgentUpdate.log")))
+    End Sub
+
+    <Fact>
+    Public Sub AgentServiceThatCannotStopSkipsLaterStepsButRestartsServices()
+        File.WriteAllText(Path.Combine(Services, AgentService), "stopped")
         SetUpgradeRequired(1)
         RunCheck()
         Dim Log As String = ReadLog()
         Assert.Contains("Could not stop the Passwordstate Agent Service service", Log)
         Assert.DoesNotContain("Upgrade Step 3", Log)
-        Assert.Equal("stopped", ServiceState(GatewayService))
+        Assert.Equal("running", ServiceState(GatewayService))
+        Assert.Equal("running", ServiceState(AgentService))
     End Sub
 
     ' The timer handler, as the service's timer calls it
