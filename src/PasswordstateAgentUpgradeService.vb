@@ -22,7 +22,7 @@ Public Class PasswordstateAgentUpgradeService
         End Try
     End Sub
 
-    Private Sub Initialise_Timer_Tick(sender As Object, e As EventArgs) Handles Initialise_Timer.Elapsed
+    Private Sub Initialise_Timer_Elapsed(sender As Object, e As EventArgs) Handles Initialise_Timer.Elapsed
         Try
             InitialiseService()
         Catch ex As Exception
